@@ -79,6 +79,7 @@ Public Class frmMain
     Private Const TXT_LBL_SERIAL_BASE As String = "TWELITE シリアル番号: "
     Private Const TXT_LBL_SERIAL_NA As String = "- 未検出 -"
     Private Const TXT_LBL_WRONG_FIRMWARE As String = "TWELITE 用のファームウェアちゃいます"
+    Private Const vbEsc As String = ChrW(27)
 
     Private eState As E_APP_STATE
     Private bStateNew As Boolean
