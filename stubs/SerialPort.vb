@@ -25,7 +25,7 @@ Public Class SerialPort
     Private bOpen As Boolean = False
     Private lstRequest As New List(Of Byte)
     Private queReply As New Queue(Of Byte)
-    Private objEventLock As New Object
+    Private evDataReceived As New Threading.AutoResetEvent(False)
 
     Public Shared Function GetPortNames() As String()
         Return New String() {PORT_NAME}
@@ -52,10 +52,22 @@ Public Class SerialPort
     Public Sub Open()
         If PortName <> PORT_NAME Then Throw New IO.IOException("The port '" & PortName & "' does not exist.")
         bOpen = True
+        Dim thEvent As New Threading.Thread(AddressOf EventLoop)
+        thEvent.IsBackground = True
+        thEvent.Start()
     End Sub
 
     Public Sub Close()
         bOpen = False
+        evDataReceived.Set()
+    End Sub
+
+    ' DataReceived はポート専用のスレッドで発生させる
+    Private Sub EventLoop()
+        While bOpen
+            evDataReceived.WaitOne()
+            If bOpen Then RaiseEvent DataReceived(Me, Nothing)
+        End While
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -77,7 +89,7 @@ Public Class SerialPort
         End SyncLock
     End Function
 
-    ' 受け取った伝文ごとにブートローダーが応答し、DataReceived を別スレッドで発生させる
+    ' 受け取った伝文ごとにブートローダーが応答する
     Public Sub Write(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer)
         If Not bOpen Then Throw New InvalidOperationException("The port is closed.")
         For i As Integer = offset To offset + count - 1
@@ -88,15 +100,7 @@ Public Class SerialPort
             lstRequest.RemoveRange(0, abyFrame.Length)
             Answer(abyFrame)
         End While
-        If BytesToRead > 0 Then
-            Threading.ThreadPool.QueueUserWorkItem(AddressOf RaiseDataReceived)
-        End If
-    End Sub
-
-    Private Sub RaiseDataReceived(ByVal state As Object)
-        SyncLock objEventLock
-            RaiseEvent DataReceived(Me, Nothing)
-        End SyncLock
+        If BytesToRead > 0 Then evDataReceived.Set()
     End Sub
 
     Private Sub Answer(ByVal abyFrame() As Byte)
