@@ -3,7 +3,8 @@
 ''' raises DataReceived. It has one port, COM3 (the COM number stubs/ftd2xx.c reports), and behind
 ''' it the boot loader of one BLUE module with a fixed serial number: it answers the frames that
 ''' modComPort's Talk sends (length, type, data, XOR; the reply type is the request type + 1, then
-''' a status byte) and keeps what is written to its flash while the program runs.
+''' a status byte), gives no reply to a command it does not know, and keeps what is written to its
+''' flash while the program runs.
 ''' </summary>
 Public Class SerialPort
     Implements IDisposable
@@ -62,10 +63,11 @@ Public Class SerialPort
         evDataReceived.Set()
     End Sub
 
-    ' DataReceived はポート専用のスレッドで発生させる
+    ' DataReceived はポート専用のスレッドで、応答が回線を通る時間（10 ビット/バイト）の後に発生させる
     Private Sub EventLoop()
         While bOpen
             evDataReceived.WaitOne()
+            Threading.Thread.Sleep(1 + BytesToRead * 10000 \ iBaudRate)
             If bOpen Then RaiseEvent DataReceived(Me, Nothing)
         End While
     End Sub
@@ -149,8 +151,8 @@ Public Class SerialPort
                 Else
                     byStatus = STATUS_ERROR
                 End If
-            Case Else
-                byStatus = STATUS_ERROR
+            Case Else                                       ' 知らないコマンドには応答しない
+                Exit Sub
         End Select
 
         lstAns.InsertRange(0, New Byte() {CByte(abyFrame(1) + 1), byStatus})
