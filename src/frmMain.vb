@@ -278,9 +278,9 @@ Public Class frmMain
 
                     If Not IsNothing(fi.strFtdiSerial) Then
                         tweTerm.TWETERM_AddString("FTDI Ser#: " & fi.strFtdiSerial, True)
-                        ' A port with an FTDI serial number clears the low-speed option, so the
-                        ' fast baud switch is used by default.
-                        cbxSafeSerial.Checked = False
+                        ' A port with an FTDI serial number sets the low-speed option back to the
+                        ' command line's -s, so the fast baud switch is used by default.
+                        cbxSafeSerial.Checked = bOpt_SafeBaud
                     End If
                     If Not IsNothing(fi.strFtdiDesc) Then
                         tweTerm.TWETERM_AddString("FTDI Desc: " & fi.strFtdiDesc, True)
