@@ -8,7 +8,6 @@ Public Class ClsTWELogger
 
     ' ログ開始（名前からファイル名に使えない文字を置き換え、カレントフォルダに作る）
     Public Sub StartLogging(ByVal strName As String)
-        StopLogging()
         For Each c As Char In IO.Path.GetInvalidFileNameChars()
             strName = strName.Replace(c, "_"c)
         Next
