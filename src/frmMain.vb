@@ -1067,13 +1067,14 @@ Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' Also used to rebuild the terminal when double buffering is toggled. The screen buffer,
-    ''' cursor and column count are carried over from the old instance. On the first call they stay
-    ''' empty.
+    ''' Also used to rebuild the terminal when double buffering is toggled. The screen buffer with
+    ''' its attribute rows, cursor and column count are carried over from the old instance. On the
+    ''' first call they stay empty.
     ''' </summary>
     Private Sub InitTweTerm()
         Dim bIsFirst As Boolean
         Dim astr As Text.StringBuilder() = Nothing
+        Dim astrAttr As Text.StringBuilder() = Nothing
         Dim lastCursorLine As Integer
         Dim lastCursorCol As Integer
         Dim lastEndLine As Integer
@@ -1084,6 +1085,7 @@ Public Class frmMain
         If bIsFirst = False Then
             With tweTerm
                 astr = .astr_screen
+                astrAttr = .astr_screen_attr
                 lastCursorLine = .cursor_l
                 lastCursorCol = .cursor_c
                 lastEndLine = .end_l
@@ -1100,6 +1102,7 @@ Public Class frmMain
                 .cursor_c = lastCursorCol
                 .end_l = lastEndLine
                 .astr_screen = astr
+                .astr_screen_attr = astrAttr
             End With
         End If
 

@@ -68,7 +68,7 @@ Public Class ProtocolTests
     End Function
 
     ' A BLUE firmware file whose data byte at iChanged (counted after the header) is changed.
-    Private Function FirmwareFile(ByVal iLen As Integer, Optional ByVal iChanged As Integer = -1) As String
+    Friend Shared Function FirmwareFile(ByVal iLen As Integer, Optional ByVal iChanged As Integer = -1) As String
         Dim strFile As String = IO.Path.GetTempFileName()
         Dim aby(iLen - 1) As Byte
         aby(0) = &H4 : aby(1) = &H3 : aby(2) = &H0 : aby(3) = &H8
