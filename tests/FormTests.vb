@@ -28,7 +28,7 @@ Public Class FormTests
     End Function
 
     Private Function CursorRow(ByVal f As Form) As String
-        Return Term(f).astr_screen((Term(f).end_l + 1 + Term(f).cursor_l) Mod 24).ToString()
+        Return TerminalTests.Row(Term(f), Term(f).cursor_l)
     End Function
 
     ' The terminal opened by TWELITE のリセット, with the module's start-up line shown.

@@ -11,7 +11,7 @@ Public Class TerminalTests
     End Function
 
     ' The row shown at line l (0 is the top one).
-    Private Function Row(ByVal term As ClsTWETermDblBuff, ByVal l As Integer) As String
+    Friend Shared Function Row(ByVal term As ClsTWETermDblBuff, ByVal l As Integer) As String
         Return term.astr_screen((term.end_l + 1 + l) Mod 24).ToString()
     End Function
 
