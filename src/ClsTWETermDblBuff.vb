@@ -282,7 +282,10 @@ Public Class ClsTWETermDblBuff
                     If cursor_l < 0 Then cursor_l = 0
                     esc_num_idx = 0
                 ElseIf c = "H"c Then
-                    TWETERM_Home()
+                    ' Only the cursor goes home: end_l stays, so a scrolled screen keeps its row
+                    ' order.
+                    cursor_c = 0
+                    cursor_l = 0
                     esc_num_idx = 0
 
                 ElseIf c = "G"c Then
@@ -299,10 +302,9 @@ Public Class ClsTWETermDblBuff
 
                 If (c >= "0"c And c <= "9"c) Then
                     If (lst_esc_num.Count > 0) Then
-                        ' Extends the current number, so "12" gives 12. Changing the state back to
-                        ' 2 means a further digit starts a new number.
+                        ' Extends the current number, so "12" gives 12; the state stays 3 for the
+                        ' ";" or command that follows.
                         lst_esc_num(lst_esc_num.Count - 1) = lst_esc_num(lst_esc_num.Count - 1) * 10 + Asc(c) - Asc("0"c)
-                        esc_num_idx = 2
                     End If
                 ElseIf c = ";"c Then
                     esc_num_idx = 2
@@ -592,6 +594,7 @@ Public Class ClsTWETermDblBuff
     Private Sub ClsTWETermDblBuff_MouseEnter(sender As Object, e As EventArgs) Handles Me.MouseEnter
         If Me.bOptDblBuf Then
             LockMe()
+            Me.iHoldUpdateCount = 15
             MyBase.Select() ' carrot のみ移動
         End If
     End Sub

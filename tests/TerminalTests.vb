@@ -50,6 +50,10 @@ Public Class TerminalTests
 
         term.TWETERM_AddString(ESC & "[2J")
         Assert.Equal("", Row(term, 0))
+
+        ' A two-digit colour code keeps the bold of the same sequence.
+        term.TWETERM_AddString(ESC & "[H" & ESC & "[1;33mD")
+        Assert.Equal(Chr(32 + 2).ToString(), term.astr_screen_attr(0).ToString())
     End Sub
 
     <Fact>
@@ -76,6 +80,11 @@ Public Class TerminalTests
         Assert.Equal("L24", Row(term, 22))
         Assert.Equal("", Row(term, 23))
         Assert.Equal(23, term.cursor_l)
+
+        ' Home moves the cursor to the top row and keeps the rows in their order.
+        term.TWETERM_AddString(ESC & "[Hz")
+        Assert.Equal("z2", Row(term, 0))
+        Assert.Equal("L24", Row(term, 22))
     End Sub
 
 End Class
