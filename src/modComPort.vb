@@ -426,9 +426,10 @@ Public Module modComPort
             ' 応答を待っている時にはタイムアウト値を満たしていないか確認する
             If (bTimerEnabled = True) Then
                 iTimPass_ms += iTick
-                ' iTick must be the milliseconds elapsed since the previous call. onError clears
-                ' the timer, so the timeout is reported once per Talk.
-                If (iTimPass_ms >= iTimOut_ms) Then
+                ' iTick must be the milliseconds elapsed since the previous call. clearTimeout
+                ' claims the wait, so the timeout is reported once per Talk and never beside a
+                ' reply that completes on the serial thread.
+                If (iTimPass_ms >= iTimOut_ms) AndAlso clearTimeout() Then
                     Call onError("Protocol timeout.")
                 End If
             End If
@@ -436,8 +437,10 @@ Public Module modComPort
         End Sub
 
         ' エラーを通知する
+        ' The parser is disarmed too, so a reply that comes after the error is not delivered.
         Private Sub onError(ByRef msg As String)
             clearTimeout()
+            eState = 0
             RaiseEvent Err(Me, msg)
         End Sub
 
@@ -453,13 +456,18 @@ Public Module modComPort
         End Sub
 
         ' タイムアウトを無効にする
-        Private Sub clearTimeout()
-            bTimerEnabled = False
-            iTimPass_ms = 0
-            ' This value is only a reset; setTimeout overwrites it before the timer is enabled
-            ' again.
-            iTimOut_ms = 30000
-        End Sub
+        ' Returns True only to the one caller that ends a wait still armed; the lock keeps the
+        ' timer and the serial thread from both ending it.
+        Private Function clearTimeout() As Boolean
+            SyncLock objResp
+                clearTimeout = bTimerEnabled
+                bTimerEnabled = False
+                iTimPass_ms = 0
+                ' This value is only a reset; setTimeout overwrites it before the timer is enabled
+                ' again.
+                iTimOut_ms = 30000
+            End SyncLock
+        End Function
 #End Region
 
         ' 伝文を発信する
@@ -501,6 +509,8 @@ Public Module modComPort
             eState = 1                                                                                                              ' wait for starting
 
             sendBytes(byBuff, p)
+            ' A frame that could not be sent is not logged as sent.
+            If Not isOpened() Then Exit Sub
 
             ' 送信ログ出力
             Dim abySnd() As Byte = New Byte(p - 1) {}
@@ -542,7 +552,8 @@ Public Module modComPort
                                         ' next Talk arms the parser, so unsolicited data never
                                         ' reaches Receive.
                                         eState = 0
-                                        clearTimeout()
+                                        ' A reply whose wait already ended in a timeout is dropped.
+                                        If Not clearTimeout() Then Continue While
                                         If objResp.abyResp(0) <> objResp.byRespId Then blnOk = False                        '   レスポンスIDが期待と異なればエラー
 
                                         ' This follows the sender's rule: the length byte is XORed

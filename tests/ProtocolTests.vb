@@ -196,6 +196,16 @@ Public Class ProtocolTests
         Assert.Equal("Protocol timeout.", strErr)
         serObject.handleTick(100)
         Assert.Equal(0, errs.Count)
+
+        ' The chip ID's reply comes after its timeout: only the timeout is reported.
+        Dim replies As New Collections.Concurrent.BlockingCollection(Of Byte)
+        AddHandler serObject.Receive, Sub(s As Object, ByRef aBytes() As Byte, iLen As Integer) replies.Add(aBytes(0))
+        serObject.Talk(&H32, &H33, Nothing, 0, 100)
+        serObject.handleTick(100)
+        Assert.True(errs.TryTake(strErr))
+        Assert.Equal("Protocol timeout.", strErr)
+        Assert.False(replies.TryTake(Nothing, 500))
+        Assert.Equal(0, errs.Count)
         serObject.doDisConnect()
     End Sub
 
