@@ -202,7 +202,8 @@ Public Class frmMain
                     End Try
 
                 ElseIf i = CommandLine.Length - 1 Then
-                    If checkFirmHeader(CommandLine(CommandLine.Length - 1)) Then
+                    ' A relative path is taken from the launch folder.
+                    If checkFirmHeader(System.IO.Path.Combine(curPath, CommandLine(CommandLine.Length - 1))) Then
                         btnFileOpen.Text = System.IO.Path.GetFileName(CommandLine(CommandLine.Length - 1))
                     End If
                 End If
@@ -926,13 +927,13 @@ Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' Does nothing unless the port has FTDI control and the flash port is closed. If the terminal
-    ''' is already open, a reset request resets the module and returns without touching baud or
-    ''' logging.
+    ''' Does nothing unless a port with FTDI control is selected and the flash port is closed. If
+    ''' the terminal is already open, a reset request resets the module and returns without
+    ''' touching baud or logging.
     ''' </summary>
     Private Sub ConnectTweTerm(Optional ByVal bReset As Boolean = True)
         Dim bOk As Boolean
-        If serEnt.bIsFtdiCtl And serObject.isOpened() = False Then
+        If Not IsNothing(serEnt) AndAlso serEnt.bIsFtdiCtl And serObject.isOpened() = False Then
 
             If serObject.TWEFT_isOpen() = False Then
                 If bReset Then

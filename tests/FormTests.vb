@@ -98,6 +98,12 @@ Public Class FormTests
             StartTests.PumpUntil(Function() Term(f).ForeColor <> col)
 
             DirectCast(StartTests.Ctl(f, "btnCloseTWEFT"), Button).PerformClick()
+
+            ' With no port chosen, Alt+R and the reset button open nothing.
+            DirectCast(StartTests.Ctl(f, "cmbComPort"), ComboBox).SelectedIndex = 0
+            f.Press(Keys.Alt Or Keys.R)
+            DirectCast(StartTests.Ctl(f, "btnReset"), Button).PerformClick()
+            Assert.False(StartTests.Ctl(f, "btnCloseTWEFT").Enabled)
             f.Close()
         End Using
     End Sub
