@@ -26,6 +26,7 @@ Public Class SerialPort
     Private bOpen As Boolean = False
     Private lstRequest As New List(Of Byte)
     Private queReply As New Queue(Of Byte)
+    Private lstOnLine As New List(Of Byte)                  ' 回線上でまだ届いていない応答
     Private evDataReceived As New Threading.AutoResetEvent(False)
 
     Public Shared Function GetPortNames() As String()
@@ -63,11 +64,22 @@ Public Class SerialPort
         evDataReceived.Set()
     End Sub
 
-    ' DataReceived はポート専用のスレッドで、応答が回線を通る時間（10 ビット/バイト）の後に発生させる
+    ' 応答は USB アダプタの遅延（16 ms）と回線を通る時間（10 ビット/バイト）の後に読めるようになり、
+    ' DataReceived はポート専用のスレッドで発生させる
     Private Sub EventLoop()
         While bOpen
             evDataReceived.WaitOne()
-            Threading.Thread.Sleep(1 + BytesToRead * 10000 \ iBaudRate)
+            Dim abyLine() As Byte
+            SyncLock queReply
+                abyLine = lstOnLine.ToArray()
+                lstOnLine.Clear()
+            End SyncLock
+            Threading.Thread.Sleep(16 + abyLine.Length * 10000 \ iBaudRate)
+            SyncLock queReply
+                For Each b As Byte In abyLine
+                    queReply.Enqueue(b)
+                Next
+            End SyncLock
             If bOpen Then RaiseEvent DataReceived(Me, Nothing)
         End While
     End Sub
@@ -102,7 +114,7 @@ Public Class SerialPort
             lstRequest.RemoveRange(0, abyFrame.Length)
             Answer(abyFrame)
         End While
-        If BytesToRead > 0 Then evDataReceived.Set()
+        If lstOnLine.Count > 0 Then evDataReceived.Set()
     End Sub
 
     Private Sub Answer(ByVal abyFrame() As Byte)
@@ -165,9 +177,7 @@ Public Class SerialPort
         Next
         abyReply.Add(xs)
         SyncLock queReply
-            For Each b As Byte In abyReply
-                queReply.Enqueue(b)
-            Next
+            lstOnLine.AddRange(abyReply)
         End SyncLock
     End Sub
 
