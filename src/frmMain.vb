@@ -100,11 +100,7 @@ Public Class frmMain
     Private iOpt_Color As Integer = 0
 
     Private Const WM_USER As UInteger = &H400
-    ''' <summary>
-    ''' PBM_SETSTATE is WM_USER + 16, that is &amp;H400 + &amp;H10 = &amp;H410. The calls in
-    ''' appStateMachine pass this value as a literal.
-    ''' </summary>
-    Private Const PBM_SETSTATE As UInteger = &H410
+    Private Const PBM_SETSTATE As UInteger = WM_USER + &H10
     Private Const PBST_NORMAL As UInteger = 1
     Private Const PBST_ERROR As UInteger = 2
     Private Const PBST_PAUSED As UInteger = 3
@@ -601,15 +597,13 @@ Public Class frmMain
                         prtclObject.writeFlash(strFirmFile)
                         lblStatus.Text = "書き込み中..."
                         tweTerm.TWETERM_AddString("***WRITING F/W", True)
-                        ' wParam 2 matches PBST_ERROR, so the bar is drawn in the error state
-                        ' while writing. FLASH_WRITE FINISHED and FLASH_VERIFY send 1, which
-                        ' matches PBST_NORMAL.
-                        SendMessage(New System.Runtime.InteropServices.HandleRef(pgrbWrite, pgrbWrite.Handle), &H410, New IntPtr(&H2), IntPtr.Zero)
+                        ' The bar is drawn in the error state while writing.
+                        SendMessage(pgrbWrite.Handle, PBM_SETSTATE, New IntPtr(PBST_ERROR), IntPtr.Zero)
 
                     ElseIf sInfo.eId = modProtocolFlash.E_FLASH_PROTOCOL_MSG.PROGRESS Then
                         pgrbWrite.Value = sInfo.iParam
                     ElseIf sInfo.eId = modProtocolFlash.E_FLASH_PROTOCOL_MSG.FINISHED Then
-                        SendMessage(New System.Runtime.InteropServices.HandleRef(pgrbWrite, pgrbWrite.Handle), &H410, New IntPtr(&H1), IntPtr.Zero)
+                        SendMessage(pgrbWrite.Handle, PBM_SETSTATE, New IntPtr(PBST_NORMAL), IntPtr.Zero)
 
                         ' Setting Minimum first makes sure Value changes, even if the bar already
                         ' holds Maximum.
@@ -625,7 +619,7 @@ Public Class frmMain
                     If sInfo.eId = modProtocolFlash.E_FLASH_PROTOCOL_MSG.NEW_STATE Then
                         prtclObject.verifyFlash(strFirmFile)
                         lblStatus.Text = "ベリファイ中..."
-                        SendMessage(New System.Runtime.InteropServices.HandleRef(pgrbWrite, pgrbWrite.Handle), &H410, New IntPtr(&H1), IntPtr.Zero)
+                        SendMessage(pgrbWrite.Handle, PBM_SETSTATE, New IntPtr(PBST_NORMAL), IntPtr.Zero)
 
                     ElseIf sInfo.eId = modProtocolFlash.E_FLASH_PROTOCOL_MSG.PROGRESS Then
                         pgrbWrite.Value = sInfo.iParam
