@@ -53,7 +53,7 @@ Public Class ClsTWETermDblBuff
     Private nInvertDisp As Integer = 0 '反転表示
 
     Public Declare Function LockWindowUpdate Lib "user32.dll" (ByVal hWndLock As IntPtr) As Boolean
-    Public Declare Function HideCaret Lib "user32.dll" (ByVal hWndLock As IntPtr) As Boolean
+    Public Declare Function HideCaret Lib "user32.dll" (ByVal hWnd As IntPtr) As Boolean
 
 
     Public Sub New(ByRef tbref As TextBox, Optional bDblBuf As Boolean = False, Optional iColor As Integer = 0)
@@ -153,7 +153,7 @@ Public Class ClsTWETermDblBuff
         Me.bDirty = True
 
     End Sub
-    Public Sub TWETWEM_ClearScreen()
+    Public Sub TWETERM_ClearScreen()
         TWETERM_Clear()
         TWETERM_Home()
 

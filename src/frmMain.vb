@@ -440,7 +440,7 @@ Public Class frmMain
                             Throw New Exception("")
                         End If
 
-                        tweTerm.TWETWEM_ClearScreen()
+                        tweTerm.TWETERM_ClearScreen()
                         tweTerm.TWETERM_AddString("*** Open COM port", True)
 
                         lblStatus.Text = "TWELITE とシリアル通信中"
@@ -460,7 +460,7 @@ Public Class frmMain
                         ' run continues.
                         Try
                             serEnt.iBaud = 38400
-                            Call serObject.doConnet(serEnt)
+                            Call serObject.doConnect(serEnt)
                         Catch ex As Exception
 
                         End Try
@@ -563,7 +563,7 @@ Public Class frmMain
                     End If
                 Case E_APP_STATE.IDENTIFY_FLASH
                     If sInfo.eId = modProtocolFlash.E_FLASH_PROTOCOL_MSG.NEW_STATE Then
-                        prtclObject.identfyFlash()
+                        prtclObject.identifyFlash()
                     ElseIf sInfo.eId = modProtocolFlash.E_FLASH_PROTOCOL_MSG.FINISHED Then
                         appStateNewState(E_APP_STATE.SELECT_FLASH)
                     End If
@@ -914,7 +914,7 @@ Public Class frmMain
     End Sub
 
     Private Sub btnClear_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnClear.Click
-        tweTerm.TWETWEM_ClearScreen()
+        tweTerm.TWETERM_ClearScreen()
 
         tweTerm.Select()
 
@@ -969,7 +969,7 @@ Public Class frmMain
                     btnCloseTWEFT.Enabled = True
                     enableControl(False)
                     tweTerm.Select()
-                    tweTerm.TWETWEM_ClearScreen()
+                    tweTerm.TWETERM_ClearScreen()
                 Else
                     If bReset Then
                         lblStatus.Text = "リセットしました"
@@ -1191,7 +1191,7 @@ Public Class frmMain
                         DisconnectTweTerm()
 
                     Case Keys.L 'CLEAR
-                        tweTerm.TWETWEM_ClearScreen()
+                        tweTerm.TWETERM_ClearScreen()
 
                     Case Keys.G 'COLOR
                         tweTerm.ChangeColorActive()

@@ -289,7 +289,7 @@ Public Module modComPort
             ' 物理的な Com ポートの列挙
             For i = 0 To ports.Length - 1
 
-                ' iBaud stays 0 here, so callers must set it before doConnet. A zero rate makes
+                ' iBaud stays 0 here, so callers must set it before doConnect. A zero rate makes
                 ' the SerialPort reject the assignment, and Err is raised.
                 Dim ent As clsComEntry = New clsComEntry
                 ent.strName = ports(i)
@@ -352,7 +352,7 @@ Public Module modComPort
 
 
         ' リスンパスに入る
-        Sub doConnet(ByRef portObj As clsComEntry)
+        Sub doConnect(ByRef portObj As clsComEntry)
 
             If IsNothing(portObj) Then
                 RaiseEvent Err(Me, "portObj is nothing(internal)")

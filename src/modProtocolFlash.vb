@@ -602,7 +602,7 @@ Public Module modProtocolFlash
             objWorker = New clsPwReadChipID(objPort, sFlashInfo)
         End Sub
 
-        Public Sub identfyFlash()
+        Public Sub identifyFlash()
             objWorker = New clsPwIdentifyFlash(objPort, sFlashInfo)
         End Sub
 

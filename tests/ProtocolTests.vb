@@ -62,7 +62,7 @@ Public Class ProtocolTests
         Dim ent As clsComEntry = ModuleEntry(serObject)
         Assert.True(serObject.resetLiteR(ent, True, False))
         ent.iBaud = 38400
-        serObject.doConnet(ent)
+        serObject.doConnect(ent)
         Assert.True(serObject.isOpened())
         Return serObject
     End Function
@@ -92,7 +92,7 @@ Public Class ProtocolTests
         Assert.Equal(&H8686, Finished().Item3 And &HFFFF)
         prtcl.readMac()
         Assert.Matches("^TWE#[0-9A-F]{7}$", Finished().Item4)
-        prtcl.identfyFlash()
+        prtcl.identifyFlash()
         Finished()
         prtcl.selectFlash()
         Finished()
