@@ -121,7 +121,7 @@ Public Class ClsTWETermDblBuff
 
         Me.numColTermText = iColor
         ' Theme numbers outside 0 to 6 fall back to theme 0.
-        If Me.numColTermText < 0 Or Me.numColTermText >= 7 Then Me.numColTermText = 0
+        If Me.numColTermText < 0 Or Me.numColTermText >= Me.colTermText.Length Then Me.numColTermText = 0
 
 
         ' タイマーの設定と起動

@@ -123,9 +123,9 @@ Public Class frmMain
     Private Sub process_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs)
         Dim strPath() As String = DirectCast(e.Data.GetData( _
         DataFormats.FileDrop, False), String())
-        If System.IO.File.Exists(strPath(0).ToString) = True Then
-            If checkFirmHeader(strPath(0).ToString) Then
-                btnFileOpen.Text = System.IO.Path.GetFileName(strPath(0).ToString)
+        If System.IO.File.Exists(strPath(0)) = True Then
+            If checkFirmHeader(strPath(0)) Then
+                btnFileOpen.Text = System.IO.Path.GetFileName(strPath(0))
                 If eState = E_APP_STATE.NULL And (Not IsNothing(serEnt)) Then
                     iStateMachineNumber = 0
                     appStateSendMsg(modProtocolFlash.E_FLASH_PROTOCOL_MSG.START)

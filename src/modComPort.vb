@@ -181,7 +181,7 @@ Public Module modComPort
             Dim iRead As Integer
             FT_Status = FT_Read_String(FT_Handle, strRead, iMaxLen, iRead)
             If iRead > 0 Then
-                TWEFT_readString = Left(strRead, iRead) + TWEFT_readString
+                TWEFT_readString = Left(strRead, iRead)
             End If
 
         End Function

@@ -232,10 +232,6 @@ Public Module modProtocolFlash
         End Sub
 
         Public Sub Receive(sender As Object, ByRef aBytes() As Byte, iLen As Integer) Implements IProtocolWorker.Receive
-            Dim res As Integer
-
-            res = aBytes(1)
-
             ' エラー判定
             If aBytes(0) <> &H2D Or aBytes(1) <> 0 Then
                 RaiseEvent Err(Me, E_FLASH_PROTOCOL_MSG.ERR_STATE, aBytes(1), "Flash Select (" & aBytes(1).ToString & ")")
@@ -264,10 +260,6 @@ Public Module modProtocolFlash
         End Sub
 
         Public Sub Receive(sender As Object, ByRef aBytes() As Byte, iLen As Integer) Implements IProtocolWorker.Receive
-            Dim res As Integer
-
-            res = aBytes(1)
-
             ' エラー判定
             If aBytes(0) <> &H8 Or aBytes(1) <> 0 Then
                 RaiseEvent Err(Me, E_FLASH_PROTOCOL_MSG.ERR_STATE, aBytes(1), "Flash Erase (" & aBytes(1).ToString & ")")
@@ -438,9 +430,6 @@ Public Module modProtocolFlash
         End Sub
 
         Public Sub Receive(sender As Object, ByRef aBytes() As Byte, iLen As Integer) Implements IProtocolWorker.Receive
-            Dim res As Integer
-            res = aBytes(1)
-
             ' 処理中に完了通知(魔イベント)を受信した場合
             If bFinished Then
                 Exit Sub
